@@ -14,7 +14,7 @@ Module mMain
     Sub Main()
 
         Dim mycall = System.Reflection.Assembly.GetExecutingAssembly().Location
-        Dim rootdirectory As String = Left(mycall, mycall.LastIndexOf("\") + 1)
+        Dim rootdirectory As String = Left(mycall, mycall.LastIndexOf(Path.DirectorySeparatorChar) + 1)
 
         Dim command As String
         command = Microsoft.VisualBasic.Command()
