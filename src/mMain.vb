@@ -23,11 +23,11 @@ Module mMain
             Exit Sub
         End If
 
-        Dim Args() As String = Microsoft.VisualBasic.Command().Split(CChar("|"))
+        Dim Args() As String = Microsoft.VisualBasic.Command().Split(CChar("|"), 2)
         Dim Filename As String = Args(0)
 
         '...grab the text that was passed in...
-        Dim Body As String = Args(1)
+        Dim Body As String = If(Args.Length > 1, Args(1), "")
 
         If Body = "" Then
             Exit Sub
@@ -80,6 +80,7 @@ Module mMain
             '...add the selected text to the file...
             objMyFile.Write(Body)
         Catch ex As Exception
+            Environment.ExitCode = 1
 
         End Try
 
@@ -88,6 +89,7 @@ Module mMain
                 '...close the file...
                 objMyFile.Close()
             Catch ex As Exception
+                Environment.ExitCode = 1
 
             End Try
         End If

@@ -17,6 +17,7 @@ Public Class MainTests
     Public Sub WritesTextWithLineBreaksAndReplacesTheFile()
         Run("break.txt", "break.txt|old")
         Assert.Equal("one two" & vbCrLf & "three", Run("break.txt", "break.txt|one", "two<ateasbreak>three"))
+        Assert.Equal("a|b", Run("pipe.txt", "pipe.txt|a|b"))
     End Sub
 
     <Fact>
