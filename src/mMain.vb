@@ -23,7 +23,7 @@ Module mMain
             Exit Sub
         End If
 
-        Dim Args() As String = Microsoft.VisualBasic.Command().Split(CChar("|"), 2)
+        Dim Args() As String = command.Split("|"c, 2)
         Dim Filename As String = Args(0)
 
         '...grab the text that was passed in...
