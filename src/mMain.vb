@@ -35,11 +35,11 @@ Module mMain
         '...replace the constant with a real linefeed...
         Body = Body.Replace(ATEASBREAK, vbCrLf)
 
-        Dim ateassecureStarter As Integer = Body.IndexOf("<ateassecure>")
+        Dim ateassecureStarter As Integer = Body.IndexOf(ATEASSECUREON)
 
         If ateassecureStarter > -1 Then
             'we probably have a secure tag, now let's find that end tag... (don't assume that it's correct though!)
-            Dim ateassecureEnder As Integer = Body.IndexOf("</ateassecure>", ateassecureStarter)
+            Dim ateassecureEnder As Integer = Body.IndexOf(ATEASSECUREOFF, ateassecureStarter)
             If ateassecureEnder > -1 Then
                 'OK we have a secure tag... do our magic
                 Dim secure_data As String = Body.Substring(ateassecureStarter + ATEASSECUREON.Length, ateassecureEnder - (ateassecureStarter + ATEASSECUREON.Length))
