@@ -44,8 +44,7 @@ Module mMain
                 'OK we have a secure tag... do our magic
                 Dim secure_data As String = Body.Substring(ateassecureStarter + ATEASSECUREON.Length, ateassecureEnder - (ateassecureStarter + ATEASSECUREON.Length))
                 If secure_data <> "" Then
-                    Dim securebytes = doublehashstring(secure_data)
-                    secure_data = Convert.ToBase64String(securebytes)
+                    secure_data = Convert.ToBase64String(doublehashstring(secure_data))
                 End If
                 'replace the secure section with the hashed data.
                 Body = Body.Remove(ateassecureStarter, (ateassecureEnder + ATEASSECUREOFF.Length) - ateassecureStarter).Insert(ateassecureStarter, secure_data)
